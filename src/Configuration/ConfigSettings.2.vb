@@ -1,0 +1,103 @@
+Imports System.Collections.Specialized
+Imports System.Configuration
+
+Namespace Configuration
+''' <summary>
+''' Read-only access to appSettings values. Every property returns Nothing when its key is missing
+''' from the configuration.
+''' </summary>
+Public Class ConfigSettings
+
+    ''' <summary>
+    ''' Only shared members are exposed, so no instance is ever created.
+    ''' </summary>
+    Private Sub New()
+    End Sub
+
+
+    Private Shared ReadOnly Property AppSettings As NameValueCollection
+        Get
+            Return System.Configuration.ConfigurationManager.AppSettings
+        End Get
+    End Property
+
+
+    ''' <summary>
+    ''' Nothing is cached here. Each read goes through ConfigurationManager.AppSettings.
+    ''' </summary>
+    Private Shared ReadOnly Property Setting(ByVal name As String) As String
+        Get
+            Return AppSettings.Item(name)
+        End Get
+    End Property
+
+
+    Public Shared ReadOnly Property ServiceMode As String
+        Get
+            Return CType(Setting(KeyConstants.ServiceMode), String)
+        End Get
+    End Property
+
+
+    ''' <summary>
+    ''' Debug builds read the test connection string key and release builds read the production key.
+    ''' The choice is fixed at compile time, not by configuration.
+    ''' </summary>
+    Public Shared ReadOnly Property ConnectionString As String
+        Get
+#If DEBUG Then
+            Return CType(Setting(KeyConstants.TestConnectionString), String)
+#Else
+            Return CType(Setting(KeyConstants.ConnectionString), String)
+#End If
+        End Get
+    End Property
+
+
+
+    Public Shared ReadOnly Property USPSURL As String
+        Get
+            Return CType(Setting(KeyConstants.USPSURL), String)
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property USPSUserID As String
+        Get
+            Return CType(Setting(KeyConstants.USPSUserID), String)
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property USPSPassword As String
+        Get
+            Return CType(Setting(KeyConstants.USPSPassword), String)
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property ServerVersion As String
+        Get
+            Return CType(Setting(KeyConstants.ServerVersion), String)
+        End Get
+    End Property
+
+    REM Safe Net Connection
+    Public Shared ReadOnly Property SafeNetSMTPServer As String
+        Get
+            Return CType(Setting(KeyConstants.SafeNetSMTPServer), String)
+        End Get
+    End Property
+
+
+    Public Shared ReadOnly Property SafeNetUserId As String
+        Get
+            Return CType(Setting(KeyConstants.SafeNetUserId), String)
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property SafeNetPassword As String
+        Get
+            Return CType(Setting(KeyConstants.SafeNetPassword), String)
+        End Get
+    End Property
+
+End Class
+End Namespace

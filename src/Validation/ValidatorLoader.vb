@@ -1,0 +1,36 @@
+Imports EnterpriseCommon.Meta
+Imports EnterpriseCommon.Discovery
+Namespace Validation
+
+    Public Class ValidatorLoader
+        ''' <summary>
+        ''' Only shared members are used, so no instances are created.
+        ''' </summary>
+        Private Sub New()
+        End Sub
+
+        ''' <summary>
+        ''' Returns the standard validator alone when no extra validators are configured or none
+        ''' load; otherwise a composite listing the standard validator first, then the loaded ones.
+        ''' </summary>
+        Public Shared Function Load(ByVal objectInfo As ObjectInfo) As IValidator
+            If (objectInfo.Validators Is Nothing) Then
+                Return New StandardValidator()
+            End If
+            Dim validtors() As IValidator
+            Dim loader As New ObjectLoader(Of IValidator)("validator")
+
+            validtors = loader.LoadObjects(objectInfo.Validators)
+            If (validtors.Length = 0) Then
+                Return New StandardValidator()
+            End If
+            Dim list As New List(Of IValidator)
+            list.Add(New StandardValidator())
+            list.AddRange(validtors)
+
+            Dim compVal As CompositeValidator = New CompositeValidator()
+            compVal.Validators = list.ToArray()
+            Return compVal
+        End Function
+    End Class
+End Namespace
