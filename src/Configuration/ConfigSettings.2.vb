@@ -6,7 +6,7 @@ Namespace Configuration
 ''' Read-only access to appSettings values. Every property returns Nothing when its key is missing
 ''' from the configuration.
 ''' </summary>
-Public Class ConfigSettings
+Partial Public Class ConfigSettings
 
     ''' <summary>
     ''' Only shared members are exposed, so no instance is ever created.
@@ -37,22 +37,6 @@ Public Class ConfigSettings
             Return CType(Setting(KeyConstants.ServiceMode), String)
         End Get
     End Property
-
-
-    ''' <summary>
-    ''' Debug builds read the test connection string key and release builds read the production key.
-    ''' The choice is fixed at compile time, not by configuration.
-    ''' </summary>
-    Public Shared ReadOnly Property ConnectionString As String
-        Get
-#If DEBUG Then
-            Return CType(Setting(KeyConstants.TestConnectionString), String)
-#Else
-            Return CType(Setting(KeyConstants.ConnectionString), String)
-#End If
-        End Get
-    End Property
-
 
 
     Public Shared ReadOnly Property USPSURL As String

@@ -2,7 +2,7 @@ Namespace Configuration
 
 REM Use this to access global `static' config settings that form the
 REM basis for our custom web site builder
-Public Class ConfigSettings
+Partial Public Class ConfigSettings
     REM Defaults
     Private Const DefaultPageSize As Integer = 10
     REM Thus block size will be 10 pages and then one `More...' page

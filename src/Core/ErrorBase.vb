@@ -393,19 +393,19 @@ Namespace Core
             If ex Is Nothing Then Return
             m_Exception = ex
             If TypeOf (ex) Is EnterpriseCommon.Validation.ValidationException Then
-                ' TooLong reuses the Range text. A ProblemType not listed here keeps the current
+                ' OversizedValue reuses the OutOfRange text. A ProblemType not listed here keeps the current
                 ' message but still sets Warning and the format argument.
                 Select Case CType(ex, EnterpriseCommon.Validation.ValidationException).ProblemType
-                    Case EnterpriseCommon.Validation.ProblemType.Required
+                    Case EnterpriseCommon.Validation.ProblemType.MissingValue
                         m_Message = "Validation error. The following fields must be filled in before saving the form: {0}"
-                    Case EnterpriseCommon.Validation.ProblemType.Duplicate
+                    Case EnterpriseCommon.Validation.ProblemType.NonUniqueValue
                         m_Message = "Validation error. The following field or field combination has non-unique values: {0}"
-                    Case EnterpriseCommon.Validation.ProblemType.Range
+                    Case EnterpriseCommon.Validation.ProblemType.OutOfRange
                         m_Message = "Validation error. The following fields values are out of range: {0}"
 
-                    Case EnterpriseCommon.Validation.ProblemType.TooLong
+                    Case EnterpriseCommon.Validation.ProblemType.OversizedValue
                         m_Message = "Validation error. The following fields values are out of range: {0}"
-                    Case EnterpriseCommon.Validation.ProblemType.Other
+                    Case EnterpriseCommon.Validation.ProblemType.InvalidValue
                         m_Message = "Validation error. The following fields have the invalid values: {0}"
                 End Select
                 Kind = ErrorKind.Warning

@@ -13,6 +13,19 @@ Public Class TranslatorHelper
     Public Const ColTranslation As String = "Translation"
     Private Shared m_LanguageList() As KeyValuePair(Of String, String)
 
+    ''' <summary>
+    ''' The languages GetLanguageIndex searches, each keyed by its SupportedLanguage name; handed in
+    ''' by the caller.
+    ''' </summary>
+    Public Shared Property LanguageList() As KeyValuePair(Of String, String)()
+        Get
+            Return m_LanguageList
+        End Get
+        Set(ByVal value As KeyValuePair(Of String, String)())
+            m_LanguageList = value
+        End Set
+    End Property
+
 
     ''' <summary>
     ''' Trim removes these only from the ends of a label. Inside a label they stay.

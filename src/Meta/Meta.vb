@@ -335,4 +335,201 @@ Namespace Meta
 
     End Class
 
+    ''' <summary>
+    ''' The validators and access permissions configured for an object; each entry names a class
+    ''' registered with ValidatorAttribute or AccessPermissionsAttribute.
+    ''' </summary>
+    <Serializable()> _
+    Public Class ObjectInfo
+        Private m_Validators() As LibObjectInfo = Nothing, m_AccessPemissions() As LibObjectInfo = Nothing
+        Public Sub New()
+        End Sub
+        Public Property Validators() As LibObjectInfo()
+            Get
+                Return Me.m_Validators
+            End Get
+            Set(ByVal value As LibObjectInfo())
+                Me.m_Validators = value
+            End Set
+        End Property
+        Public Property AccessPemissions() As LibObjectInfo()
+            Get
+                Return Me.m_AccessPemissions
+            End Get
+            Set(ByVal value As LibObjectInfo())
+                Me.m_AccessPemissions = value
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' One configured object for ObjectLoader: the registered name and the properties to set.
+    ''' </summary>
+    <Serializable()> _
+    Public Class LibObjectInfo
+        Private m_Name As String, m_Properties() As LibPropertyInfo = Nothing
+        Public Sub New()
+        End Sub
+        <Xml.Serialization.XmlAttribute()> Public Property Name() As String
+            Get
+                Return Me.m_Name
+            End Get
+            Set(ByVal value As String)
+                Me.m_Name = value
+            End Set
+        End Property
+        Public Property Properties() As LibPropertyInfo()
+            Get
+                Return Me.m_Properties
+            End Get
+            Set(ByVal value As LibPropertyInfo())
+                Me.m_Properties = value
+            End Set
+        End Property
+    End Class
+
+    <Serializable()> _
+    Public Class LibPropertyInfo
+        Private m_Name As String, m_Value As String
+        Public Sub New()
+        End Sub
+        <Xml.Serialization.XmlAttribute()> Public Property Name() As String
+            Get
+                Return Me.m_Name
+            End Get
+            Set(ByVal value As String)
+                Me.m_Name = value
+            End Set
+        End Property
+        <Xml.Serialization.XmlAttribute()> Public Property Value() As String
+            Get
+                Return Me.m_Value
+            End Get
+            Set(ByVal value As String)
+                Me.m_Value = value
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' A filter of a table pump. Type is written to XML as its xs: data type (DataType).
+    ''' </summary>
+    <Serializable()> _
+    Public Class FilterInfo
+        Private m_Name As String, m_Kind As FilterKind = FilterKind.Form, _
+            m_DefaultValue As String = Nothing, m_Type As System.Type = Nothing, _
+            m_TargetTable As String = Nothing, m_TargetField As String = Nothing
+        Public Sub New()
+        End Sub
+        <Xml.Serialization.XmlAttribute()> Public Property Name() As String
+            Get
+                Return Me.m_Name
+            End Get
+            Set(ByVal value As String)
+                Me.m_Name = value
+            End Set
+        End Property
+        <Xml.Serialization.XmlAttribute()> Public Property Kind() As FilterKind
+            Get
+                Return Me.m_Kind
+            End Get
+            Set(ByVal value As FilterKind)
+                Me.m_Kind = value
+            End Set
+        End Property
+        <Xml.Serialization.XmlAttribute()> Public Property DefaultValue() As String
+            Get
+                Return Me.m_DefaultValue
+            End Get
+            Set(ByVal value As String)
+                Me.m_DefaultValue = value
+            End Set
+        End Property
+        <Xml.Serialization.XmlIgnore()> Public Property Type() As System.Type
+            Get
+                Return Me.m_Type
+            End Get
+            Set(ByVal value As System.Type)
+                Me.m_Type = value
+            End Set
+        End Property
+        <Xml.Serialization.XmlAttribute()> Public Property DataType() As String
+            Get
+                If Me.m_Type Is Nothing Then Return Nothing
+                Return XsdType.TypeToXsdDataType(Me.m_Type)
+            End Get
+            Set(ByVal value As String)
+                Me.m_Type = XsdType.XsdDataTypeToType(value)
+            End Set
+        End Property
+        <Xml.Serialization.XmlAttribute()> Public Property TargetTable() As String
+            Get
+                Return Me.m_TargetTable
+            End Get
+            Set(ByVal value As String)
+                Me.m_TargetTable = value
+            End Set
+        End Property
+        <Xml.Serialization.XmlAttribute()> Public Property TargetField() As String
+            Get
+                Return Me.m_TargetField
+            End Get
+            Set(ByVal value As String)
+                Me.m_TargetField = value
+            End Set
+        End Property
+    End Class
+
+    <Serializable()> _
+    Public Class LookupTriggerFieldInfo
+        Private m_Field As String, m_Table As String
+        Public Sub New()
+        End Sub
+        <Xml.Serialization.XmlAttribute()> Public Property Field() As String
+            Get
+                Return Me.m_Field
+            End Get
+            Set(ByVal value As String)
+                Me.m_Field = value
+            End Set
+        End Property
+        <Xml.Serialization.XmlAttribute()> Public Property Table() As String
+            Get
+                Return Me.m_Table
+            End Get
+            Set(ByVal value As String)
+                Me.m_Table = value
+            End Set
+        End Property
+    End Class
+
+    <Serializable()> _
+    Public Class LookupRelationInfo
+        Private m_Name As String
+        Public Sub New()
+        End Sub
+        <Xml.Serialization.XmlAttribute()> Public Property Name() As String
+            Get
+                Return Me.m_Name
+            End Get
+            Set(ByVal value As String)
+                Me.m_Name = value
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' Held by TableInfo.Key; nothing reads a member of it yet.
+    ''' </summary>
+    <Serializable()> _
+    Public Class KeyFieldInfo
+    End Class
+
+    ''' <summary>
+    ''' Held by TablePumpInfo's statements; nothing reads a member of it yet.
+    ''' </summary>
+    <Serializable()> _
+    Public Class StatementInfo
+    End Class
+
 End Namespace
