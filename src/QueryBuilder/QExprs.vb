@@ -380,7 +380,7 @@ Namespace QueryBuilder
     End Function
 
     Public Overrides Function Clone() As QueryBuilder.QExpr
-      Return New QNumber(m_Value)
+      Return New QNumber(Value)
     End Function
 
 #End Region
@@ -579,6 +579,7 @@ Namespace QueryBuilder
       expr.Fields = CloneExprs(m_Fields)
       expr.From = m_From
       expr.Where = CloneExpr(m_Where)
+      expr.OrderBy = m_OrderBy
 
       Return expr
     End Function
