@@ -264,7 +264,7 @@ Namespace Core
                             result(key) = DBNull.Value
                         End Try
                     End If
-                Catch ex As FormatException
+                Catch ex As ArgumentException
                     Diag.Dbg("unable to parse type code: <{0}>", strType)
                     result(key) = DBNull.Value
                 End Try
