@@ -67,6 +67,10 @@ Public Class FilterSetTests
         Assert.False(bad.ContainsKey("C"))
     End Sub
 
+    Public Shared Sub MakeCommandKey()
+        Output(CType(Input, FilterSet).ToCommandKey())
+    End Sub
+
     <Fact>
     Public Sub KeysAndTextFollowTheRowAndValues()
         Dim lines As New DataTable("Lines")
@@ -79,7 +83,9 @@ Public Class FilterSetTests
         Assert.Equal(New FilterSet From {{"ID", 5}, {"Line", 2}}, FilterSet.CreateFromPrimaryKeyForSP(row))
 
         Dim filters As New FilterSet From {{"CompanyID", 1}, {"Year", 42}, {"Name", "O'Neil & Co"}}
-        Assert.Equal("Year=42&Name=O%27Neil+%26+Co", filters.ToCommandKey())
+        ' Under Mono, HttpUtility leaves a domain without its appSettings, so the key is made apart.
+        Dim bin As String = CopyBinaries(Path.Combine(NewTempDir(), "bin"))
+        Assert.Equal("Year=42&Name=O%27Neil+%26+Co", Run(bin, WriteConfig(Path.Combine(bin, "app.config")), AddressOf MakeCommandKey, filters))
         Assert.Equal("CompanyID = 1 AND Year = 42 AND Name = 'O''Neil & Co'", filters.ToSqlFilter())
 
         Dim reordered As New FilterSet From {{"Name", "O'Neil & Co"}, {"Year", 42}, {"CompanyID", 1}}
