@@ -393,8 +393,8 @@ Namespace Core
             If ex Is Nothing Then Return
             m_Exception = ex
             If TypeOf (ex) Is EnterpriseCommon.Validation.ValidationException Then
-                ' OversizedValue reuses the OutOfRange text. A ProblemType not listed here keeps the current
-                ' message but still sets Warning and the format argument.
+                ' OversizedValue reuses the OutOfRange text. A ProblemType not listed here keeps the
+                ' current message but still sets Warning and the format argument.
                 Select Case CType(ex, EnterpriseCommon.Validation.ValidationException).ProblemType
                     Case EnterpriseCommon.Validation.ProblemType.MissingValue
                         m_Message = "Validation error. The following fields must be filled in before saving the form: {0}"
