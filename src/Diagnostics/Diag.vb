@@ -27,11 +27,10 @@ Public Module Diag
                 Dim filter As String = ConfigSettings.DebugMethodFilterRegexp
                 If Not StringHelper.Nihil(filter) Then s_MethodFilter = New Regex(filter)
 
-                Dim log As String = ConfigSettings.DebugLog
                 If ConfigSettings.DebugPrint Then
                     s_Output = New ConsoleOutputMethod()
-                ElseIf log IsNot Nothing Then
-                    s_Output = New FileOutputMethod(log)
+                ElseIf ConfigSettings.DebugLog IsNot Nothing Then
+                    s_Output = New FileOutputMethod(ConfigSettings.DebugLog)
                 Else
                     s_Output = New StandardOutputMethod()
                 End If
