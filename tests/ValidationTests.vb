@@ -39,6 +39,19 @@ Public Class ValidationTests
     End Sub
 
     <Fact>
+    Public Sub LoaderSkipsAnAssemblyStillBeingBuilt()
+        Dim builder As Reflection.Emit.AssemblyBuilder = AppDomain.CurrentDomain.DefineDynamicAssembly(New Reflection.AssemblyName("unfinished"), Reflection.Emit.AssemblyBuilderAccess.Run)
+        Dim unfinished As Reflection.Emit.TypeBuilder = builder.DefineDynamicModule("unfinished").DefineType("Unfinished")
+        Try
+            Dim info As New ObjectInfo()
+            info.Validators = New LibObjectInfo() {Entry("NoSuchValidator")}
+            Assert.IsType(Of StandardValidator)(ValidatorLoader.Load(info))
+        Finally
+            unfinished.CreateType()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub StandardValidatorChecksNullsLengthAndUniqueness()
         Assert.IsType(Of StandardValidator)(ValidatorLoader.Load(New ObjectInfo()))
         Dim info As New ObjectInfo()

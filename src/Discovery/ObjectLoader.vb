@@ -39,6 +39,8 @@ Public Class ObjectLoader(Of T)
 
     Private Function FindType(ByVal name As String) As Type
         For Each asm As Assembly In AppDomain.CurrentDomain.GetAssemblies()
+            ' an assembly still being emitted (such as XmlSerializer's) can't list its types
+            If asm.IsDynamic Then Continue For
             For Each candidate As Type In asm.GetTypes()
                 For Each attr As LibAttribute In candidate.GetCustomAttributes(GetType(LibAttribute), False)
                     If attr.Category = m_Category AndAlso attr.Name = name Then Return candidate
