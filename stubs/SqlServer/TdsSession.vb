@@ -91,10 +91,7 @@ Public Class TdsSession
                         w.WriteDone(DoneToken, DoneAttention, 0, 0)
                         Send(w.ToArray())
                     Case Else
-                        Dim w As New TokenWriter()
-                        w.WriteError(UserErrorNumber, String.Format("request type 0x{0:X2} is not supported", type))
-                        w.WriteDone(DoneToken, DoneError, 0, 0)
-                        Send(w.ToArray())
+                        SendError(UserErrorNumber, String.Format("request type 0x{0:X2} is not supported", type), DoneToken)
                 End Select
             Loop
         Catch ex As IOException
@@ -154,6 +151,16 @@ Public Class TdsSession
             offset += length
             If last Then Exit Do
         Loop
+    End Sub
+
+    ''' <summary>
+    ''' Answers a request with an ERROR token and a DONE (or DONEPROC) marked as failed.
+    ''' </summary>
+    Private Sub SendError(ByVal number As Integer, ByVal message As String, ByVal doneToken As Byte)
+        Dim w As New TokenWriter()
+        w.WriteError(number, message)
+        w.WriteDone(doneToken, DoneError, 0, 0)
+        Send(w.ToArray())
     End Sub
 
 #End Region
@@ -233,10 +240,7 @@ Public Class TdsSession
             procedure = Encoding.Unicode.GetString(r.ReadBytes(nameLength * 2))
         End If
         If String.Compare(procedure, "sp_executesql", True, CultureInfo.InvariantCulture) <> 0 Then
-            Dim w As New TokenWriter()
-            w.WriteError(2812, String.Format("Could not find stored procedure '{0}'.", procedure))
-            w.WriteDone(DoneProcToken, DoneError, 0, 0)
-            Send(w.ToArray())
+            SendError(2812, String.Format("Could not find stored procedure '{0}'.", procedure), DoneProcToken)
             Return
         End If
 
@@ -249,10 +253,7 @@ Public Class TdsSession
                 parameters.Add(New KeyValuePair(Of String, Object)(name, ReadValue(r)))
             End While
         Catch ex As NotSupportedException
-            Dim w As New TokenWriter()
-            w.WriteError(UserErrorNumber, ex.Message)
-            w.WriteDone(DoneProcToken, DoneError, 0, 0)
-            Send(w.ToArray())
+            SendError(UserErrorNumber, ex.Message, DoneProcToken)
             Return
         End Try
 
@@ -425,6 +426,7 @@ Public Class TdsSession
             types(i) = ColumnType(types(i))
         Next
 
+        ' A value that fails to convert leaves w untouched, so the answer is the error alone.
         Dim result As New TokenWriter()
         result.Write(ColMetadataToken)
         result.Write(CUShort(types.Length))
