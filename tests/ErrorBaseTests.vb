@@ -95,6 +95,10 @@ Public Class ErrorBaseTests
         Dim report As New TranslatedError(New InvalidOperationException(marker))
         report.CompanyName = "Acme Ltd"
         report.CompanyPhone = "555-0100"
+        report.CompanyCity = "Seattle"
+        report.CompanyState = "WA"
+        report.CompanyZip = "98101"
+        report.CompanyCountry = "USA"
         report.SendErrorMessage()
 
         Dim mail As String = Nothing
@@ -108,6 +112,7 @@ Public Class ErrorBaseTests
         Assert.Contains("Subject: Error Information on Admin Section", mail)
         Assert.Contains("An error occurred in Acme Ltd", mail)
         Assert.Contains("Phone: 555-0100", mail)
+        Assert.Contains("Seattle, WA 98101 USA", mail)
     End Sub
 
 End Class

@@ -92,6 +92,7 @@ Public Class FilterSetTests
         Assert.Equal(filters, reordered)
         Assert.Equal(filters.GetHashCode(), reordered.GetHashCode())
         Assert.NotEqual(filters, New FilterSet From {{"CompanyID", 1L}, {"Year", 42}, {"Name", "O'Neil & Co"}})
+        Assert.False(filters.Equals(New FilterSet From {{"CompanyID", 1}, {"Year", 42}, {"City", "O'Neil & Co"}}))
         Dim copy As FilterSet = filters.Clone()
         copy.Remove("Year")
         Assert.True(filters.ContainsKey("Year"))

@@ -20,11 +20,13 @@ Public Class SessionTests
         Assert.Same(data, SessionData.ActiveInstance)
         data.LoggedIn = True
         data.EmployeeID = "E1"
+        data.EmployeePassword = "s3cret"
         data.SessionFilters("Year") = 2020
         data.Permissions("Orders") = True
         data.Reset()
         Assert.False(data.LoggedIn)
         Assert.Null(data.EmployeeID)
+        Assert.Null(data.EmployeePassword)
         Assert.Empty(data.SessionFilters)
         Assert.Empty(data.Permissions)
         Assert.True(New SessionData().SerialNumber > data.SerialNumber)

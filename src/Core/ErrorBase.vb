@@ -305,7 +305,7 @@ Namespace Core
                                 "Please contact the adminstrator with the following information:   " & _
                                 "</b><br><br>" & CompanyName & vbCrLf & _
                                 "<br>" & CompanyAddress1 & vbCrLf & _
-                               "<br>" & CompanyState & "" & CompanyZip & " " & CompanyCountry & _
+                               "<br>" & CompanyCity & ", " & CompanyState & " " & CompanyZip & " " & CompanyCountry & _
                                 "<br> Phone: " & CompanyPhone & "<br>Fax: " & CompanyFax & _
                                 "<br>Email: " & CompanyEmail & _
                                 "<br><br><br><br>" & vbCrLf & errMsg

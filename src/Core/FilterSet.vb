@@ -69,6 +69,7 @@ Namespace Core
             Dim myval, otherval As Object
             For Each key As String In Me.Keys
                 myval = Me(key)
+                If Not otherFS.ContainsKey(key) Then Return False
                 otherval = otherFS(key)
                 If myval Is Nothing Then
                     If Not otherval Is Nothing Then

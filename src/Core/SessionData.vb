@@ -101,6 +101,7 @@ Public Class SessionData
         '
         m_LoggedIn = False
         m_EmployeeID = Nothing
+        m_EmployeePassword = Nothing
         ' Permissions and SessionFilters must not have been set to Nothing, because Reset clears
         ' them instead of replacing them.
         m_Permissions.Clear()
