@@ -12,18 +12,18 @@ Public Class SqlTests
     <Fact>
     Public Sub WritesAndReadsRowsThroughTheConfiguredServer()
         SqlHelper.ExecSQL("CREATE TABLE Items (ID INTEGER, Name TEXT)")
-        Assert.Equal(1, SqlHelper.ExecSQL("INSERT INTO Items VALUES ({0}, '{1}')", 1, "one"))
+        Assert.Equal(1, SqlHelper.ExecSQL("INSERT INTO Items VALUES ({0}, {1})", 1, "one's"))
         Dim insert As New SqlCommand("INSERT INTO Items VALUES (@id, @name)")
         insert.Parameters.AddWithValue("@id", 2)
         insert.Parameters.AddWithValue("@name", "two's")
         Assert.Equal(1, SqlHelper.ExecSQL(insert))
 
-        Assert.Equal(2L, SqlHelper.ExecScalar("SELECT COUNT(*) FROM {0}", "Items"))
+        Assert.Equal(1L, SqlHelper.ExecScalar("SELECT COUNT(*) FROM Items WHERE Name = {0}", "two's"))
         Dim query As New SqlCommand("SELECT Name FROM Items WHERE ID = @id")
         query.Parameters.AddWithValue("@id", 2)
         Assert.Equal("two's", SqlHelper.ExecSelect(query).Rows(0)("Name"))
         Dim ds As DataSet = SqlHelper.ExecSelect(New SqlCommand("SELECT ID, Name FROM Items ORDER BY ID"), "Items")
-        Assert.Equal("one", ds.Tables("Items").Rows(0)("Name"))
+        Assert.Equal("one's", ds.Tables("Items").Rows(0)("Name"))
 
         Dim failure As SqlException = Assert.Throws(Of SqlException)(Sub() SqlHelper.ExecSQL("INSERT INTO Missing VALUES (1)"))
         Assert.Contains("no such table: Missing", New StoredProcedureException(failure).Message)
