@@ -92,7 +92,7 @@ Public Class ErrorBaseTests
     <Fact>
     Public Sub ErrorMailGoesToTheSystemAddressWithTheCompanyDetails()
         Dim marker As String = Guid.NewGuid().ToString()
-        Dim report As New TranslatedError(New InvalidOperationException(marker))
+        Dim report As New TranslatedError(New InvalidOperationException(marker & " <b>"))
         report.CompanyName = "Acme Ltd"
         report.CompanyPhone = "555-0100"
         report.CompanyCity = "Seattle"
@@ -113,6 +113,27 @@ Public Class ErrorBaseTests
         Assert.Contains("An error occurred in Acme Ltd", mail)
         Assert.Contains("Phone: 555-0100", mail)
         Assert.Contains("Seattle, WA 98101 USA", mail)
+        Assert.Contains(marker & " &lt;b&gt;", mail)
+    End Sub
+
+    Public Shared Sub ReportTwice()
+        For i As Integer = 1 To 2
+            Call New ErrorBase(New InvalidOperationException(CStr(Input))).SendErrorMessage()
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyBccStillSendsAndTheLogGoesIntoAFolderNamedWithoutSeparator()
+        Dim marker As String = Guid.NewGuid().ToString()
+        Dim logDir As String = Path.Combine(NewTempDir(), "log")
+        Directory.CreateDirectory(logDir)
+        Dim bin As String = CopyBinaries(Path.Combine(NewTempDir(), "bin"))
+        Dim appConfig As String = WriteConfig(Path.Combine(bin, "app.config"), "SystemEmail", "errors@example.test", "bccsystemEmail", "", _
+            "SystemSMTPServer", Config.GetSetting("SystemSMTPServer"), "ErrorLogPath", logDir)
+        Run(bin, appConfig, AddressOf ReportTwice, marker)
+
+        Assert.Equal(2, Array.FindAll(Directory.GetFiles(Path.Combine(Config.GetSetting("TestMailDir"), "new")), Function(file) IO.File.ReadAllText(file).Contains(marker)).Length)
+        Assert.Contains(marker, File.ReadAllText(Path.Combine(logDir, "errorlog.txt")))
     End Sub
 
 End Class

@@ -229,11 +229,12 @@ Namespace Core
 
         Private Shared ReadOnly Property SystemEmail() As String
             Get
-                ' Once read, the setting is cached in a shared field. While it is missing, each
-                ' access reads the configuration again.
+                ' Once read, the setting is cached in a shared field. While it is missing or empty,
+                ' each access reads the configuration again.
                 If s_systemEmail Is Nothing AndAlso Config.GetSetting("SystemEmail", Nothing) IsNot Nothing Then
                     s_systemEmail = Config.GetSetting("SystemEmail", Nothing)
                     If s_systemEmail Is Nothing OrElse s_systemEmail = "" Then
+                        s_systemEmail = Nothing
                         Return Nothing
                     End If
                 End If
@@ -248,6 +249,7 @@ Namespace Core
                 If bcc_systemEmail Is Nothing AndAlso Config.GetSetting("bccsystemEmail", Nothing) IsNot Nothing Then
                     bcc_systemEmail = Config.GetSetting("bccsystemEmail", Nothing)
                     If bcc_systemEmail Is Nothing OrElse bcc_systemEmail = "" Then
+                        bcc_systemEmail = Nothing
                         Return Nothing
                     End If
                 End If
@@ -262,6 +264,7 @@ Namespace Core
                 If s_systemSMTPServer Is Nothing AndAlso Config.GetSetting("SystemSMTPServer", Nothing) IsNot Nothing Then
                     s_systemSMTPServer = Config.GetSetting("SystemSMTPServer", Nothing)
                     If s_systemSMTPServer Is Nothing OrElse s_systemSMTPServer = "" Then
+                        s_systemSMTPServer = Nothing
                         Return Nothing
                     End If
                 End If
@@ -287,8 +290,10 @@ Namespace Core
                 errMsg = GetFullErrorText()
             End If
 
+            Dim mailmsg As Net.Mail.MailMessage = Nothing
+            Dim client As Net.Mail.SmtpClient = Nothing
             Try
-                Dim mailmsg As New Net.Mail.MailMessage
+                mailmsg = New Net.Mail.MailMessage
                 mailmsg.From = New MailAddress(SystemEmail)
                 mailmsg.To.Add(New Net.Mail.MailAddress(SystemEmail))
                 If bccsystemEmail IsNot Nothing Then
@@ -299,7 +304,7 @@ Namespace Core
                 mailmsg.Subject = "Error Information on Admin Section"
                 mailmsg.IsBodyHtml = False
                 ' IsBodyHtml is set to True below, so the body is sent as HTML. Line breaks come
-                ' from the br tags, vbCrLf renders as whitespace, and errMsg is inserted as it is.
+                ' from the br tags, vbCrLf renders as whitespace, and errMsg is HTML-encoded.
                 mailmsg.Body = "<b>An error occurred in " & CompanyName & vbCrLf & _
                                 "at " & timeStamp & "<br>" & _
                                 "Please contact the adminstrator with the following information:   " & _
@@ -308,17 +313,20 @@ Namespace Core
                                "<br>" & CompanyCity & ", " & CompanyState & " " & CompanyZip & " " & CompanyCountry & _
                                 "<br> Phone: " & CompanyPhone & "<br>Fax: " & CompanyFax & _
                                 "<br>Email: " & CompanyEmail & _
-                                "<br><br><br><br>" & vbCrLf & errMsg
+                                "<br><br><br><br>" & vbCrLf & Net.WebUtility.HtmlEncode(errMsg)
 
                 mailmsg.IsBodyHtml = True
 
                 ' Send email
-                Dim client As New Net.Mail.SmtpClient()
+                client = New Net.Mail.SmtpClient()
                 client.Host = SystemSMTPServer
                 client.Send(mailmsg)
 
             Catch ex As Exception
                 WriteErrorLog(GetExceptionText(ex))
+            Finally
+                If Not client Is Nothing Then client.Dispose()
+                If Not mailmsg Is Nothing Then mailmsg.Dispose()
             End Try
         End Sub
 
@@ -334,9 +342,8 @@ Namespace Core
                     Diag.Dbg("Directory " & fileName & " for error log doesn't exists")
                     Return
                 End If
-                ' GetDirectoryName drops the last path segment: "C:\logs\" gives
-                ' "C:\logs\errorlog.txt", but "C:\logs" gives "C:\errorlog.txt".
-                fileName = Path.GetDirectoryName(fileName) & "\errorlog.txt"
+                ' "C:\logs\" and "C:\logs" both give "C:\logs\errorlog.txt".
+                fileName = Path.Combine(fileName, "errorlog.txt")
                 ' delete log when size > 1 MB
                 Dim oFile As New FileInfo(fileName)
                 Dim fs As New FileStream(fileName, FileMode.OpenOrCreate, FileAccess.ReadWrite)
