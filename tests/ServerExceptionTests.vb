@@ -12,11 +12,19 @@ Public Class ServerExceptionTests
             {New GeneralServerException("general"), "<GeneralServerException DetailMessage=""general"" />"},
             {New StoredProcedureException("failed"), "<StoredProcedureException DetailMessage=""failed"" />"},
             {New DuplicateKeyException(), "<DuplicateKeyException DetailMessage=""Duplicate primary key value encountered"" />"},
-            {New AccessDeniedException("Orders", AccessType.InsertData), "<AccessDeniedException TargetName=""Orders"" AccessType=""InsertData"" />"}}
+            {New AccessDeniedException("Orders", AccessType.InsertData, True), "<AccessDeniedException TargetName=""Orders"" AccessType=""InsertData"" />"}}
 
+        Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
         For Each pair As KeyValuePair(Of IServerException, String) In expected
             Dim element As XmlElement = pair.Key.ToXml(doc)
             Assert.Equal(pair.Value, element.OuterXml)
+            ' As across a remoting channel: the copy keeps what the exception carries.
+            Dim stream As New MemoryStream()
+            formatter.Serialize(stream, pair.Key)
+            stream.Position = 0
+            Dim copy As Exception = CType(formatter.Deserialize(stream), Exception)
+            Assert.Equal(pair.Value, CType(copy, IServerException).ToXml(doc).OuterXml)
+            Assert.Equal(CType(pair.Key, Exception).Message, copy.Message)
             Dim marks() As Object = pair.Key.GetType().GetCustomAttributes(GetType(ServerExceptionAttribute), False)
             Assert.Equal(element.Name, CType(marks(0), ServerExceptionAttribute).Name)
         Next

@@ -16,12 +16,16 @@ Public Class DuplicateKeyException
     ''' </summary>
     Dim m_DetailMessage As String = "Duplicate primary key value encountered"
 
-    ''' <summary>
-    ''' Only base state comes from info; m_DetailMessage keeps its initial default text.
-    ''' </summary>
     Protected Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, 
             ByVal context As System.Runtime.Serialization.StreamingContext)
         MyBase.New(info, context)
+        m_DetailMessage = info.GetString("DetailMessage")
+    End Sub
+
+    Public Overrides Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, 
+            ByVal context As System.Runtime.Serialization.StreamingContext)
+        MyBase.GetObjectData(info, context)
+        info.AddValue("DetailMessage", m_DetailMessage)
     End Sub
 
     Public Sub New() 

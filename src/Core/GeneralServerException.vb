@@ -14,6 +14,12 @@ Public Class GeneralServerException : Inherits ApplicationException : Implements
 
     Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
         MyBase.New(info, context)
+        m_DetailMessage = info.GetString("DetailMessage")
+    End Sub
+
+    Public Overrides Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+        MyBase.GetObjectData(info, context)
+        info.AddValue("DetailMessage", m_DetailMessage)
     End Sub
 
     Public Sub New()

@@ -15,6 +15,14 @@ Public Class StoredProcedureException : Inherits ApplicationException : Implemen
 
     Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
         MyBase.New(info, context)
+        m_DetailMessage = info.GetString("DetailMessage")
+        m_SqlException = CType(info.GetValue("SqlException", GetType(SqlException)), SqlException)
+    End Sub
+
+    Public Overrides Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+        MyBase.GetObjectData(info, context)
+        info.AddValue("DetailMessage", m_DetailMessage)
+        info.AddValue("SqlException", m_SqlException)
     End Sub
 
     Public Sub New()

@@ -65,6 +65,18 @@ Namespace Security
     ByVal context As System.Runtime.Serialization.StreamingContext)
 
       MyBase.New(info, context)
+      Me.m_TargetName = info.GetString("TargetName")
+      Me.m_AccessType = CType(info.GetInt32("AccessType"), AccessType)
+      Me.m_IsSessionError = info.GetBoolean("IsSessionError")
+    End Sub
+
+    Public Overrides Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, _
+    ByVal context As System.Runtime.Serialization.StreamingContext)
+
+      MyBase.GetObjectData(info, context)
+      info.AddValue("TargetName", Me.m_TargetName)
+      info.AddValue("AccessType", Me.m_AccessType)
+      info.AddValue("IsSessionError", Me.m_IsSessionError)
     End Sub
 
     ' creates a new instance of an AccessDeniedException that

@@ -18,7 +18,19 @@ Namespace Validation
         ''' </summary>
         Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
             MyBase.New(info, context)
+            m_DetailMessage = info.GetString("DetailMessage")
+            m_ProblemType = CType(info.GetInt32("ProblemType"), ProblemType)
+            m_TableName = info.GetString("TableName")
+            m_FieldNames = CType(info.GetValue("FieldNames", GetType(String())), String())
         End Sub 'New
+
+        Public Overrides Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+            MyBase.GetObjectData(info, context)
+            info.AddValue("DetailMessage", m_DetailMessage)
+            info.AddValue("ProblemType", m_ProblemType)
+            info.AddValue("TableName", m_TableName)
+            info.AddValue("FieldNames", m_FieldNames)
+        End Sub
 
         Public Sub New(ByVal detailMessage As String, ByVal problemType As ProblemType, ByVal tableName As String, ByVal columns As DataColumn())
             MyBase.New(detailMessage)
