@@ -95,12 +95,16 @@ Public Class QueryBuilderTests
     <Fact>
     Public Sub ClonesAreIndependentCopies()
         Dim original As QSelect = OrderQuery()
+        CType(original.Where, QAnd).ExtendForSearch = True
+        Dim text As String = original.ToString()
         Dim copy As QSelect = CType(original.Clone(), QSelect)
-        Assert.Equal(original.ToString(), copy.ToString())
+        Assert.Equal(text, copy.ToString())
 
         CType(CType(copy.Where, QAnd).Arguments(0), QEquals).Arguments(1) = New QNumber(2)
         CType(copy.Fields(0), QField).Name = "Other"
-        Assert.Equal(OrderQuery().ToString(), original.ToString())
+        Assert.Equal(text, original.ToString())
+        Dim search As New QSelect() With {.Fields = New QExpr() {New QAsterisk()}, .ExtendForSearch = True}
+        Assert.Equal("SELECT *$$$", search.Clone().ToString())
         Assert.Null(QExpr.CloneExpr(Nothing))
         Assert.Null(QExpr.CloneExprs(Nothing))
     End Sub
@@ -109,7 +113,7 @@ Public Class QueryBuilderTests
     Public Sub QueryTreesAndMetadataRoundTripThroughXml()
         Dim where As New QOr(New QAnd(New QEquals(New QField("t", "a"), New QNumber(1.5)), New QNotEquals("b", New QParamExpr("p", "x_"))), _
             New QLike(New QStringCast(New QField("c"), True), New QStringExpr("a'b")), New QLess(New QNeg(New QNumber(2)), New QNumber(5D)), _
-            New QGreater(New QSpecial("ROWCOUNT"), New QNumber(CSng(0.5))))
+            New QGreater(New QSpecial("ROWCOUNT"), New QNumber(CSng(0.5))), New QEquals(New QNumber(7L), New QNumber(CByte(8))))
         Dim q As New QSelect()
         q.Fields = New QExpr() {New QAs(New QLiteralExpr("COUNT(*)"), "n"), New QAsterisk()}
         q.From = "T"

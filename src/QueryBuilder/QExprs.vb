@@ -207,6 +207,7 @@ Namespace QueryBuilder
     Public Overrides Function Clone() As QueryBuilder.QExpr
       Dim expr As New QAnd()
       expr.Arguments = CloneExprs(Arguments)
+      expr.ExtendForSearch = ExtendForSearch
       Return expr
     End Function
   End Class
@@ -226,6 +227,7 @@ Namespace QueryBuilder
     Public Overrides Function Clone() As QueryBuilder.QExpr
       Dim expr As New QOr()
       expr.Arguments = CloneExprs(Arguments)
+      expr.ExtendForSearch = ExtendForSearch
       Return expr
     End Function
   End Class
@@ -248,6 +250,7 @@ Namespace QueryBuilder
     Public Overrides Function Clone() As QueryBuilder.QExpr
       Dim expr As New QCombine()
       expr.Arguments = CloneExprs(Arguments)
+      expr.ExtendForSearch = ExtendForSearch
       Return expr
     End Function
   End Class
@@ -389,13 +392,15 @@ Namespace QueryBuilder
 
     Private Sub InitValue()
       ' Does nothing if a value is already set, or if the string or the type code is missing. Only
-      ' Int32, Double, Single and Decimal are converted; other type codes leave Value as Nothing.
+      ' the types IsValid accepts are converted; other type codes leave Value as Nothing.
       If m_Value IsNot Nothing OrElse m_StringValue Is Nothing OrElse _
               m_ValueType = Nothing Then
       ElseIf m_ValueType = TypeCode.Int32 _
             OrElse m_ValueType = TypeCode.Double _
             OrElse m_ValueType = TypeCode.Single _
-            OrElse m_ValueType = TypeCode.Decimal Then
+            OrElse m_ValueType = TypeCode.Decimal _
+            OrElse m_ValueType = TypeCode.Byte _
+            OrElse m_ValueType = TypeCode.Int64 Then
 
         Try
           m_Value = Convert.ChangeType(m_StringValue, _
@@ -580,6 +585,7 @@ Namespace QueryBuilder
       expr.From = m_From
       expr.Where = CloneExpr(m_Where)
       expr.OrderBy = m_OrderBy
+      expr.ExtendForSearch = m_ExtendForSearch
 
       Return expr
     End Function
