@@ -95,7 +95,7 @@ Namespace Util
       Return defaultValue
 
 LN_Error:
-      Return 0
+      Return defaultValue
     End Function
 
     Public Shared Function ToCurrency(ByVal val As Object, Optional ByVal defaultValue As Double = 0) As Double
@@ -109,7 +109,7 @@ LN_Error:
       Return defaultValue
 
 LN_Error:
-      Return 0
+      Return defaultValue
     End Function
 
     Public Shared Function ToInt(ByVal val As Object, Optional ByVal defaultValue As Integer = 0) As Integer
@@ -123,7 +123,7 @@ LN_Error:
       Return defaultValue
 
 LN_Error:
-      Return 0
+      Return defaultValue
     End Function
 
     Public Shared Function IsLinkedKeyField(ByVal table As DataTable, ByVal fieldName As String) As Boolean
