@@ -39,6 +39,33 @@ Public Class ConfigTests
         Assert.StartsWith("beside config|", CStr(Run(bin, config, AddressOf ReadSettings)))
     End Sub
 
+    Public Shared Sub ReadSettingOnEightThreadsAtOnce()
+        Dim start As New Threading.ManualResetEvent(False)
+        Dim values(7) As String
+        Dim threads As New List(Of Threading.Thread)
+        For i As Integer = 0 To values.Length - 1
+            Dim index As Integer = i
+            threads.Add(New Threading.Thread(Sub()
+                                                 start.WaitOne()
+                                                 values(index) = Config.GetSetting("A")
+                                             End Sub))
+            threads(index).Start()
+        Next
+        start.Set()
+        threads.ForEach(Sub(thread) thread.Join())
+        Output(values)
+    End Sub
+
+    <Fact>
+    Public Sub ThreadsReadingAtOnceAllWaitForTheMachineFile()
+        Dim root As String = NewTempDir()
+        Dim bin As String = CopyBinaries(Path.Combine(root, "app", "bin", "Debug"))
+        WriteMachineFile(root, "A", "machine")
+        Dim config As String = WriteConfig(Path.Combine(bin, "app.config"), "A", "appSettings")
+
+        Assert.All(CType(Run(bin, config, AddressOf ReadSettingOnEightThreadsAtOnce), String()), Sub(value) Assert.Equal("machine", value))
+    End Sub
+
     Public Shared Sub ReadSettingUnderAspNet()
         AppDomain.CurrentDomain.SetData(".appPath", CStr(Input))
         AppDomain.CurrentDomain.SetData(".appVPath", "/")

@@ -18,6 +18,10 @@ Public Class Config
 
     Private Shared s_Settings As IDictionary(Of String, String) = Nothing
     ''' <summary>
+    ''' Taken around InitSettings, so that other threads wait until the machine file is read.
+    ''' </summary>
+    Private Shared ReadOnly s_SettingsLock As New Object()
+    ''' <summary>
     ''' Built once per AppDomain from the machine name, so each machine loads only its own file; a
     ''' machine named SRV1 looks for CONF_SRV1.xml.
     ''' </summary>
@@ -159,7 +163,9 @@ Public Class Config
     Public Shared Function GetSetting(ByVal name As String, 
             Optional ByVal defaultValue As String = Nothing) As String
         Diag.Trace(name, defaultValue)
-        InitSettings()
+        SyncLock s_SettingsLock
+            InitSettings()
+        End SyncLock
 
         ' A key in the machine file always wins over AppSettings, and AppSettings wins over
         ' defaultValue.
