@@ -23,7 +23,7 @@ Public Class ConnectionManager
         Get
 
             If s_ConnectionSlot Is Nothing Then
-                s_ConnectionSlot = System.Threading.Thread.AllocateDataSlot()
+                System.Threading.Interlocked.CompareExchange(s_ConnectionSlot, System.Threading.Thread.AllocateDataSlot(), Nothing)
             End If
 
             ' Thread data is per thread, so each thread sees its own connection under the same

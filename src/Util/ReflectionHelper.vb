@@ -25,7 +25,7 @@ Namespace Util
         )
 
       Dim propType As Type = pInfo.PropertyType
-      If Not propType.IsAssignableFrom(val.GetType()) Then
+      If val IsNot Nothing AndAlso Not propType.IsAssignableFrom(val.GetType()) Then
         If propType.IsEnum Then
           val = [Enum].Parse(propType, val.ToString())
         Else

@@ -13,10 +13,12 @@ Namespace Util
         ) As String
 
       Dim sb As New StringBuilder()
+      Dim first As Boolean = True
       For Each obj As Object In collection
-        If sb.Length > 0 Then
+        If Not first Then
           sb.Append(separator)
         End If
+        first = False
         sb.Append(obj.ToString())
       Next obj
 

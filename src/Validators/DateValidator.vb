@@ -56,7 +56,7 @@ Namespace Validators
 
             ' Each "Now" in Condition becomes today's date as a 'yyyy/MM/dd' literal with no time
             ' part, so it compares as midnight.
-            Dim filter As String = m_Condition.Replace("Now", "'" & DateTime.Now.ToString("yyyy/MM/dd") & "'")
+            Dim filter As String = m_Condition.Replace("Now", "'" & DateTime.Now.ToString("yyyy/MM/dd", Globalization.CultureInfo.InvariantCulture) & "'")
             Dim dv As DataView = New DataView(tbl, filter, Nothing, DataViewRowState.CurrentRows)
             ' Passes only when the single loaded row matches the filter.
             If (dv.Count > 0) Then
