@@ -1,6 +1,7 @@
 Namespace Configuration
 ''' <summary>
-''' The appSettings keys read by ConfigSettings.2.vb; each constant is the key's own name.
+''' The appSettings keys read by ConfigSettings.AppSettings.vb; each constant is the key's own
+''' name.
 ''' </summary>
 Public Class KeyConstants
     Public Const ServiceMode As String = "ServiceMode"
