@@ -34,52 +34,52 @@ Partial Public Class ConfigSettings
 
     Public Shared ReadOnly Property ServiceMode As String
         Get
-            Return CType(Setting(KeyConstants.ServiceMode), String)
+            Return Setting(KeyConstants.ServiceMode)
         End Get
     End Property
 
 
     Public Shared ReadOnly Property USPSURL As String
         Get
-            Return CType(Setting(KeyConstants.USPSURL), String)
+            Return Setting(KeyConstants.USPSURL)
         End Get
     End Property
 
     Public Shared ReadOnly Property USPSUserID As String
         Get
-            Return CType(Setting(KeyConstants.USPSUserID), String)
+            Return Setting(KeyConstants.USPSUserID)
         End Get
     End Property
 
     Public Shared ReadOnly Property USPSPassword As String
         Get
-            Return CType(Setting(KeyConstants.USPSPassword), String)
+            Return Setting(KeyConstants.USPSPassword)
         End Get
     End Property
 
     Public Shared ReadOnly Property ServerVersion As String
         Get
-            Return CType(Setting(KeyConstants.ServerVersion), String)
+            Return Setting(KeyConstants.ServerVersion)
         End Get
     End Property
 
     REM Safe Net Connection
     Public Shared ReadOnly Property SafeNetSMTPServer As String
         Get
-            Return CType(Setting(KeyConstants.SafeNetSMTPServer), String)
+            Return Setting(KeyConstants.SafeNetSMTPServer)
         End Get
     End Property
 
 
     Public Shared ReadOnly Property SafeNetUserId As String
         Get
-            Return CType(Setting(KeyConstants.SafeNetUserId), String)
+            Return Setting(KeyConstants.SafeNetUserId)
         End Get
     End Property
 
     Public Shared ReadOnly Property SafeNetPassword As String
         Get
-            Return CType(Setting(KeyConstants.SafeNetPassword), String)
+            Return Setting(KeyConstants.SafeNetPassword)
         End Get
     End Property
 

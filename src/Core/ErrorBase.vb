@@ -345,7 +345,6 @@ Namespace Core
                 ' "C:\logs\" and "C:\logs" both give "C:\logs\errorlog.txt".
                 fileName = Path.Combine(fileName, "errorlog.txt")
                 ' delete log when size > 1 MB
-                Dim oFile As New FileInfo(fileName)
                 Dim fs As New FileStream(fileName, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                 ' The size check runs before appending, so the file can pass 1,000,000 bytes by
                 ' the newest entry until the next write empties it.

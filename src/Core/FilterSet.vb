@@ -51,7 +51,7 @@ Namespace Core
         ''' this one.
         ''' </summary>
         Public Function Clone() As FilterSet
-            Return New FilterSet(CType(Me, IDictionary))
+            Return New FilterSet(Me)
         End Function
 
         ''' <summary>
@@ -185,7 +185,6 @@ Namespace Core
                     found = True
                     Diag.Assert(dataSet.Tables.Contains(filterInfo.TargetTable), "no such table -- {0}", filterInfo.TargetTable)
                     Dim t As DataTable = dataSet.Tables(filterInfo.TargetTable)
-                    Dim fieldvalue As Object = DBNull.Value
                     ' Rows are counted through DefaultView, so its row filter applies. A column
                     ' without an explicit default has DataColumn.DefaultValue of DBNull.Value, and
                     ' that value is stored.

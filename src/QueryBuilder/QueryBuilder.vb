@@ -139,7 +139,7 @@ Namespace QueryBuilder
         Public Shared Function WrapValue(ByVal value As Object) As QExpr
             ' Strings and dates become quoted string expressions, and only the listed numeric
             ' types become QNumber. Int16, Boolean and anything else reach Diag.Fail.
-            Diag.Assert(CType(Not (value Is Nothing), Boolean), "unable to wrap Nothing")
+            Diag.Assert(Not (value Is Nothing), "unable to wrap Nothing")
             If TypeOf value Is String Then
                 Return New QStringExpr(CStr(value))
             ElseIf TypeOf value Is Date Then
@@ -177,7 +177,7 @@ Namespace QueryBuilder
             ' Nothing in gives Nothing out, so an absent optional part such as Where stays absent
             ' in the copy.
             If expr Is Nothing Then Return Nothing
-            Return DirectCast(expr.Clone(), QExpr)
+            Return expr.Clone()
         End Function
 
         Public Shared Function CloneExprs(ByVal exprs() As QExpr) As QExpr()
@@ -354,7 +354,7 @@ Namespace QueryBuilder
             Diag.Require(m_Arguments)
             ' Exactly two arguments are required after flattening, so a single two-element array
             ' also satisfies this.
-            Diag.Assert(CType(m_Arguments.Length = 2, Boolean), "two arguments must be specified for binary operator")
+            Diag.Assert(m_Arguments.Length = 2, "two arguments must be specified for binary operator")
             Return String.Format("{0} {1} {2}", SubExprToString(m_Arguments(0)), m_Operator, SubExprToString(m_Arguments(1)))
         End Function
 

@@ -109,7 +109,7 @@ Namespace Security
       ' The TargetName attribute is left out when the target is Nothing. AccessType is always
       ' written.
       If Me.m_TargetName IsNot Nothing Then
-        elem.SetAttribute("TargetName", Me.m_TargetName.ToString())
+        elem.SetAttribute("TargetName", Me.m_TargetName)
       End If
       elem.SetAttribute("AccessType", Me.m_AccessType.ToString())
 

@@ -61,7 +61,7 @@ Namespace Util
       If s_StringToType.ContainsKey(name) Then
         Return s_StringToType(name)
       End If
-      Diag.Fail("cannot map type from XML: {0}", name.ToString())
+      Diag.Fail("cannot map type from XML: {0}", name)
       Return GetType(Object)
     End Function
 
