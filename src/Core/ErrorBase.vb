@@ -399,20 +399,20 @@ Namespace Core
             If ex Is Nothing Then Return
             m_Exception = ex
             If TypeOf (ex) Is EnterpriseCommon.Validation.ValidationException Then
-                ' OversizedValue reuses the OutOfRange text. A ProblemType not listed here keeps the
-                ' current message but still sets Warning and the format argument.
+                ' OversizedValue's text is the same as OutOfRange's. A ProblemType not listed here
+                ' keeps the current message but still sets Warning and the format argument.
                 Select Case CType(ex, EnterpriseCommon.Validation.ValidationException).ProblemType
                     Case EnterpriseCommon.Validation.ProblemType.MissingValue
-                        m_Message = "Validation error. The following fields must be filled in before saving the form: {0}"
+                        m_Message = StandardError.RequiredFieldValidationError
                     Case EnterpriseCommon.Validation.ProblemType.NonUniqueValue
-                        m_Message = "Validation error. The following field or field combination has non-unique values: {0}"
+                        m_Message = StandardError.NonUniqueFieldValidationError
                     Case EnterpriseCommon.Validation.ProblemType.OutOfRange
-                        m_Message = "Validation error. The following fields values are out of range: {0}"
+                        m_Message = StandardError.OutOfRangeError
 
                     Case EnterpriseCommon.Validation.ProblemType.OversizedValue
-                        m_Message = "Validation error. The following fields values are out of range: {0}"
+                        m_Message = StandardError.OversizedValueValidationError
                     Case EnterpriseCommon.Validation.ProblemType.InvalidValue
-                        m_Message = "Validation error. The following fields have the invalid values: {0}"
+                        m_Message = StandardError.IvalidValueValidationError
                 End Select
                 Kind = ErrorKind.Warning
                 ' Field names are joined into one argument, e.g. {"Name", "Email"} gives "Name,
@@ -423,7 +423,7 @@ Namespace Core
                 m_Message = ex.Message()
                 Kind = ErrorKind.Warning
             ElseIf TypeOf ex Is EnterpriseCommon.Security.AccessDeniedException Then
-                m_Message = "You don't have access permission to this function. Press Continue button to continue."
+                m_Message = StandardError.AccessDeniedError
                 Kind = ErrorKind.Error
             Else
                 ' Other exceptions keep their own text behind an "ERROR: " prefix. At 100
