@@ -140,13 +140,13 @@ Namespace Core
                     Else
                         ' Each argument is translated from its ToString text. Nothing arguments
                         ' stay Nothing and format as empty.
-                        Dim tf(FormatArgs.Length - 1) As Object
+                        Dim translatedArgs(FormatArgs.Length - 1) As Object
                         For i As Integer = 0 To FormatArgs.Length - 1
                             If Not FormatArgs(i) Is Nothing Then
-                                tf(i) = m_Translator.Translate(FormatArgs(i).ToString())
+                                translatedArgs(i) = m_Translator.Translate(FormatArgs(i).ToString())
                             End If
                         Next
-                        Return String.Format(translated, tf)
+                        Return String.Format(translated, translatedArgs)
                     End If
                 Else
                     If FormatArgs Is Nothing Then

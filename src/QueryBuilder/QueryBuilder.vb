@@ -169,8 +169,8 @@ Namespace QueryBuilder
             ' Built once and reused across calls. \w also matches non-ASCII letters and digits, so
             ' these pass unescaped after the first character. A leading digit forces escaping:
             ' "1st" becomes "[1st]".
-            Static readOnlyFields As Regex = New Regex("^[A-Za-z_]\w*$")
-            Return Not readOnlyFields.IsMatch(name)
+            Static plainName As Regex = New Regex("^[A-Za-z_]\w*$")
+            Return Not plainName.IsMatch(name)
         End Function
 
         Public Shared Function CloneExpr(ByVal expr As QExpr) As QExpr

@@ -16,14 +16,14 @@ Namespace Validation
         If candidate.RowState = DataRowState.Deleted Then
           ' ignore deleted rows
         ElseIf candidate IsNot row Then
-          Dim match As Boolean = False
+          Dim differs As Boolean = False
           For Each col As DataColumn In cols
             If Not candidate(col).Equals(row(col)) Then
-              match = True
+              differs = True
               Exit For
             End If
           Next
-          If Not match Then
+          If Not differs Then
             Fail(cols, ProblemType.NonUniqueValue, "unique constraint violation")
           End If
         End If

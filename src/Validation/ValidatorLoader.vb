@@ -17,16 +17,16 @@ Namespace Validation
             If (objectInfo.Validators Is Nothing) Then
                 Return New StandardValidator()
             End If
-            Dim validtors() As IValidator
+            Dim validators() As IValidator
             Dim loader As New ObjectLoader(Of IValidator)("validator")
 
-            validtors = loader.LoadObjects(objectInfo.Validators)
-            If (validtors.Length = 0) Then
+            validators = loader.LoadObjects(objectInfo.Validators)
+            If (validators.Length = 0) Then
                 Return New StandardValidator()
             End If
             Dim list As New List(Of IValidator)
             list.Add(New StandardValidator())
-            list.AddRange(validtors)
+            list.AddRange(validators)
 
             Dim compVal As CompositeValidator = New CompositeValidator()
             compVal.Validators = list.ToArray()
